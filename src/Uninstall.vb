@@ -513,8 +513,8 @@ Module Uninstall
 
             msFileName = System.Reflection.Assembly.GetExecutingAssembly().Location
             Dim iPos As Integer
-            iPos = (msFileName.LastIndexOf("\"))
-            ' If the path has no backslash, msFileName stays the executable's own path. Otherwise
+            iPos = (msFileName.LastIndexOf(System.IO.Path.DirectorySeparatorChar))
+            ' If the path has no directory separator, msFileName stays the executable's own path. Otherwise
             ' ESSetup.xml is expected beside the executable.
             If iPos > 0 Then
                 msFileName = msFileName.Substring(0, iPos)
