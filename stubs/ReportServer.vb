@@ -49,7 +49,7 @@ Module ReportServer
         End If
         oResponse.StatusCode = If(oAnswer.Name = Soap + "Fault", 500, 200)
         oResponse.ContentType = "text/xml; charset=utf-8"
-        Dim abBody = Encoding.UTF8.GetBytes(New XElement(Soap + "Envelope", New XElement(Soap + "Body", oAnswer)).ToString())
+        Dim abBody = Encoding.UTF8.GetBytes(New XElement(Soap + "Envelope", New XAttribute(XNamespace.Xmlns + "soap", Soap), New XElement(Soap + "Body", oAnswer)).ToString())
         oResponse.OutputStream.Write(abBody, 0, abBody.Length)
         oResponse.Close()
     End Sub
