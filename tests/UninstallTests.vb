@@ -81,7 +81,7 @@ Public Class UninstallTests
     ' A Version node missing a child means that no report is read.
     <Fact>
     Sub ReadsTheReportsThatFitTheVersion()
-        Assert.Equal({"1" & vbTab & "XML File Version: 1.0", "1" & vbTab & "XML File Last Date Edited: 2026-08-01", "1" & vbTab & "XML File Last Editor: Ralrato"}, Starting(DefaultRun.Value.Log, "1" & vbTab & "XML File"))
+        Assert.Equal({"1" & vbTab & "XML File Version: 1.0", "1" & vbTab & "XML File Last Date Edited: 2026-08-01", "1" & vbTab & "XML File Last Editor: Administrator"}, Starting(DefaultRun.Value.Log, "1" & vbTab & "XML File"))
         Assert.Contains("1" & vbTab & "Report Count: 2", DefaultRun.Value.Log)
         Dim oSetup = XElement.Load(Path.Combine(Root, "src/ESSetup.xml"))
         oSetup...<Editor>.Remove()
