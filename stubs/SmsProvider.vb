@@ -41,10 +41,10 @@ Public Class SWbemServices
     Public Function ExecQuery(ByVal sQuery As String, Optional ByVal sLanguage As String = "WQL", Optional ByVal iFlags As Integer = 0) As List(Of SWbemObject)
         Dim oQuery = Regex.Match(sQuery, "\bfrom\s+(\w+)(?:\s+where\s+(.*))?$", RegexOptions.IgnoreCase)
         Dim oConditions = Regex.Matches(oQuery.Groups(2).Value, "(\w+)\s*=\s*'([^']*)'").Cast(Of Match)()
-        Return (From e In moNamespace.Elements()
-                Where Same(e.Name.LocalName, oQuery.Groups(1).Value) AndAlso
-                      oConditions.All(Function(c) Same(New SWbemObject(e).Property(c.Groups(1).Value), c.Groups(2).Value))
-                Select New SWbemObject(e)).ToList()
+        Return (From e In moNamespace.Elements() Where Same(e.Name.LocalName, oQuery.Groups(1).Value)
+                Let o = New SWbemObject(e)
+                Where oConditions.All(Function(c) Same(o.Property(c.Groups(1).Value), c.Groups(2).Value))
+                Select o).ToList()
     End Function
 
 End Class
