@@ -641,7 +641,7 @@ Module Uninstall
         End If
 
         ' Set the Web Service URL
-        msSRSConnect = msReportServerURI & "/ReportService2005.asmx"
+        msSRSConnect = msReportServerURI & "/ReportService2010.asmx"
 
         bWorks = True
 

@@ -1,5 +1,5 @@
 ' Stand-in for Reporting Services, which can't be had here: an HTTP SOAP server at the Uri of the
-' site description's ReportServer element, with ReportService2005.asmx below it, holding the report
+' site description's ReportServer element, with ReportService2010.asmx below it, holding the report
 ' server's catalog (its Item paths). GetSystemPermissions answers the Permission elements; DeleteItem
 ' removes the item and all below it, or answers a SOAP fault when nothing is there.
 Module ReportServer
@@ -14,7 +14,7 @@ Module ReportServer
         oListener.Start()
         Call New Thread(Sub()
                             Do
-                                Serve(oListener.GetContext(), oSite, oUri.AbsolutePath & "/ReportService2005.asmx")
+                                Serve(oListener.GetContext(), oSite, oUri.AbsolutePath & "/ReportService2010.asmx")
                             Loop
                         End Sub).Start()
     End Sub

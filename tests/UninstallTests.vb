@@ -71,8 +71,8 @@ Public Class UninstallTests
             Assert.Equal({"1" & vbTab & "This is " & aVersion(2)}, Starting(asLog, "1" & vbTab & "This is CM"))
             Assert.Equal({"1" & vbTab & "Deleting: /ConfigMgr_ABC/Ralrato Custom Reports/Client Health"}, Starting(asLog, "1" & vbTab & "Deleting: "))
             If aVersion(2) = "CM07" Then
-                Assert.Contains("3" & vbTab & "Error when connecting to SRS URL: https://localhost/reportserver/ReportService2005.asmx ", Starting(asLog, "3" & vbTab & "Error when connecting")(0))
-                Assert.Contains("1" & vbTab & "Trying http: http://localhost/reportserver/ReportService2005.asmx", asLog)
+                Assert.Contains("3" & vbTab & "Error when connecting to SRS URL: https://localhost/reportserver/ReportService2010.asmx ", Starting(asLog, "3" & vbTab & "Error when connecting")(0))
+                Assert.Contains("1" & vbTab & "Trying http: http://localhost/reportserver/ReportService2010.asmx", asLog)
             End If
         Next
         Assert.Contains("1" & vbTab & "This is CM12R2", DefaultRun.Value.Log)
