@@ -579,20 +579,21 @@ Module Uninstall
         End If
 
         moSQLConn.ConnectionString = msConnectionString
-        moSQLConn.Open()
 
 
         moSQLCmd = New SqlClient.SqlCommand(sql, moSQLConn)
 
         Try
-            ' Only SqlException is caught and logged, so one failing drop does not stop the
-            ' remaining procedures.
+            ' Only SqlException is caught and logged, so one failing connection or drop does not
+            ' stop the remaining procedures.
+            moSQLConn.Open()
             moSQLCmd.ExecuteNonQuery()
         Catch ex As SqlClient.SqlException
             AddLine("Error handler triggered in ExecuteSQLStmt: " & ex.Message.ToString & sName, 3)
             AddLine("Sql query: " & sql)
         End Try
         moSQLCmd.Dispose()
+        moSQLConn.Close()
     End Sub
 
     Private Sub DeleteReports()

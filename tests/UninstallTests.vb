@@ -104,6 +104,14 @@ Public Class UninstallTests
         Assert.Contains("1" & vbTab & "Successfully deleted SP's", oRun.Log)
         Assert.Empty(Starting(oRun.Log, "3"))
         Assert.Equal({"RCR_ClientHealth", "RCR_ClientHealth07", "spGetSiteInfo"}, Procedures(oRun.Site))
+        ' A database server that is not found is logged for each procedure, and the reports are
+        ' still deleted.
+        oSite = Site()
+        oSite...<SMS_SiteSystemSummarizer>.@SiteObject = oSite...<SMS_SiteSystemSummarizer>.@SiteObject.Replace("\\localhost\CM_ABC", "\\missing.invalid\CM_ABC")
+        oRun = Run(oSite)
+        Assert.Equal(3, Starting(oRun.Log, "3" & vbTab & "Error handler triggered in ExecuteSQLStmt: ").Length)
+        Assert.Equal(Procedures(Site()), Procedures(oRun.Site))
+        Assert.Equal(Items(DefaultRun.Value.Site), Items(oRun.Site))
     End Sub
 
     ' A report missing on the report server stops the deletes and leaves the folder.
