@@ -1,6 +1,6 @@
 # Stand-in for the domain's Kerberos: a local KDC (Debian's krb5-kdc) with a user and the SQL Server
 # stand-in's service principal, so that SqlClient's integrated login under Mono gets its ticket.
-# Sourced by start.sh and .ci/run: exports the settings, brings the KDC up once and kinits the user.
+# Sourced by start.sh: exports the settings, brings the KDC up once and kinits the user.
 export KRB5_CONFIG=$(dirname "$(readlink -f "${BASH_SOURCE[0]}")")/krb5.conf
 export KRB5_KDC_PROFILE=${KRB5_CONFIG%/*}/kdc.conf KRB5CCNAME=FILE:/tmp/uninstall-kdc/ccache
 if [ ! -f /tmp/uninstall-kdc/principal ]; then
