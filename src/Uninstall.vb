@@ -529,18 +529,18 @@ Module Uninstall
 
     Private Sub DeleteSPs()
 
-        Dim iSQLEntryPoint As Integer
+        Dim iReport As Integer
 
-        Dim iSQLEndPoint, iSQLCount As Integer
+        Dim iSQLEntryPoint, iSQLCount As Integer
         Dim sSQLName As String
         Dim sSafeName As String
 
         GetDatabaseName()
 
-        For iSQLEntryPoint = 1 To giReportCount
-            If gsListofReports(iSQLEntryPoint).iNumSQL > 0 Then
-                iSQLEndPoint = gsListofReports(iSQLEntryPoint).iSQLEntryPoint
-                For iSQLCount = iSQLEndPoint To iSQLEndPoint + gsListofReports(iSQLEntryPoint).iNumSQL - 1
+        For iReport = 1 To giReportCount
+            If gsListofReports(iReport).iNumSQL > 0 Then
+                iSQLEntryPoint = gsListofReports(iReport).iSQLEntryPoint
+                For iSQLCount = iSQLEntryPoint To iSQLEntryPoint + gsListofReports(iReport).iNumSQL - 1
                     sSQLName = goSQL(iSQLCount).sName
                     AddLine("Sql Name: " & sSQLName)
                     sSafeName = sSQLName.Replace("'", "''")
@@ -549,7 +549,7 @@ Module Uninstall
                     ' that is already gone a no-op.
                     ExecuteSQLStmt("IF EXISTS (SELECT name FROM sysobjects WHERE name = '" & sSafeName & "' AND type = 'P') Drop Procedure [" & sSQLName.Replace("]", "]]") & "]", sSQLName)
 
-                    iSQLEndPoint = iSQLEndPoint + 1
+                    iSQLEntryPoint = iSQLEntryPoint + 1
                 Next
 
             End If
