@@ -548,8 +548,6 @@ Module Uninstall
                     ' "]" for the bracketed identifier. IF EXISTS with type 'P' makes a procedure
                     ' that is already gone a no-op.
                     ExecuteSQLStmt("IF EXISTS (SELECT name FROM sysobjects WHERE name = '" & sSafeName & "' AND type = 'P') Drop Procedure [" & sSQLName.Replace("]", "]]") & "]", sSQLName)
-
-                    iSQLEntryPoint = iSQLEntryPoint + 1
                 Next
 
             End If
