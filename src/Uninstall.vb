@@ -186,7 +186,6 @@ Module Uninstall
         netWork = CreateObject("WScript.NetWork")
 
         If UCase(netWork.ComputerName) = UCase(server) Then
-            Dim bIsLocal = True
             userName = "smsdomain\administrator" 'Default value
             userPassword = "password"                'Default value
             server = "\\sgsServer"        'Default value
@@ -513,7 +512,7 @@ Module Uninstall
 
             msFileName = System.Reflection.Assembly.GetExecutingAssembly().Location
             Dim iPos As Integer
-            iPos = (msFileName.LastIndexOf(System.IO.Path.DirectorySeparatorChar))
+            iPos = msFileName.LastIndexOf(System.IO.Path.DirectorySeparatorChar)
             ' If the path has no directory separator, msFileName stays the executable's own path. Otherwise
             ' ESSetup.xml is expected beside the executable.
             If iPos > 0 Then
@@ -587,7 +586,7 @@ Module Uninstall
             moSQLConn.Open()
             moSQLCmd.ExecuteNonQuery()
         Catch ex As SqlClient.SqlException
-            AddLine("Error handler triggered in ExecuteSQLStmt: " & ex.Message.ToString & sName, 3)
+            AddLine("Error handler triggered in ExecuteSQLStmt: " & ex.Message & sName, 3)
             AddLine("Sql query: " & sql)
         End Try
         moSQLCmd.Dispose()
